@@ -1,0 +1,1 @@
+"@dc_convert$qp3tdcpa11$i" = dc_convert;
