@@ -61,15 +61,19 @@ static void dial(tplanedata *p)
     }
 }
 
+/* The alarm flag of the time shown, if it has one. */
+static double *alarm_of(tplanedata *p)
+{
+    return shown == FT ? &p->fFTAlarmFlash : shown == ET ? &p->fETAlarmFlash : NULL;
+}
+
 void _davtronm803(tplanedata *p, tdc *dc)
 {
     if (dc->button_oat && !oat_held)
         show_celsius = !show_celsius;
     oat_held = dc->button_oat;
 
-    if (p->fFTAlarmFlash == 1)
-        shown = FT;
-    double *alarm = shown == FT ? &p->fFTAlarmFlash : shown == ET ? &p->fETAlarmFlash : NULL;
+    double *alarm = alarm_of(p);
     if (dc->button_select && !select_held) {
         if (alarm && *alarm == 1)
             acknowledging = 1;
@@ -81,6 +85,9 @@ void _davtronm803(tplanedata *p, tdc *dc)
             *alarm = 0;
     }
     select_held = dc->button_select;
+    if (p->fFTAlarmFlash == 1)
+        shown = FT;
+    alarm = alarm_of(p);
     if (dc->button_select && dc->button_control && (shown == FT || shown == ET))
         dial(p);
 
