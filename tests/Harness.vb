@@ -3,6 +3,7 @@ Imports System.Collections.Generic
 Imports System.IO
 Imports System.Linq
 Imports System.Reflection
+Imports System.Text.RegularExpressions
 Imports System.Threading
 
 ''' <summary>
@@ -139,32 +140,33 @@ Public Class Program
         running.BeginOutputReadLine()
     End Sub
 
-    ''' <summary>Waits for a display line and returns its place in Lines.</summary>
-    Public Function WaitForLine(ByVal line As String, Optional ByVal after As Integer = 0, Optional ByVal seconds As Integer = 10) As Integer
+    ''' <summary>Waits for a display line that matches a pattern, and returns its place.</summary>
+    Public Function WaitForLine(ByVal pattern As String, Optional ByVal after As Integer = 0, Optional ByVal seconds As Integer = 10) As Integer
         Dim found As Integer = -1
         WaitFor(Function()
                     SyncLock Lines
-                        found = Lines.FindIndex(after, Function(l) l = line)
+                        found = Lines.FindIndex(after, Function(l) Regex.IsMatch(l, "^" & pattern & "$"))
                     End SyncLock
                     Return found >= 0
-                End Function, "the line '" & line & "'", seconds)
+                End Function, "the line '" & pattern & "'", seconds)
         Return found
     End Function
 
-    Public ReadOnly Property Count() As Integer
-        Get
-            SyncLock Lines
-                Return Lines.Count
-            End SyncLock
-        End Get
-    End Property
+    Public Function LinesSince(ByVal first As Integer) As String()
+        SyncLock Lines
+            Return Lines.Skip(first).ToArray()
+        End SyncLock
+    End Function
 
-    ''' <summary>Holds the buttons named by their letters (V, C, S), then releases them all.</summary>
-    Public Sub Press(ByVal buttons As String, Optional ByVal milliseconds As Integer = 200)
+    ''' <summary>Holds the buttons named by their letters (V, C, S) and no others.</summary>
+    Public Sub Hold(ByVal buttons As String, Optional ByVal milliseconds As Integer = 250)
         File.WriteAllText(FileIn("clock.txt"), buttons)
         Thread.Sleep(milliseconds)
-        File.WriteAllText(FileIn("clock.txt"), "")
-        Thread.Sleep(200)
+    End Sub
+
+    Public Sub Press(ByVal buttons As String, Optional ByVal milliseconds As Integer = 250)
+        Hold(buttons, milliseconds)
+        Hold("")
     End Sub
 
     Public Function Ended() As Boolean
