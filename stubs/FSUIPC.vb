@@ -79,11 +79,14 @@ Namespace FSUIPC
         ' Reads every offset created so far from the sim, in one round trip of about a frame.
         Public Shared Sub Process()
             Threading.Thread.Sleep(20)
-            If Not File.Exists(SimFile) Then
+            Dim lines As String()
+            Try
+                lines = File.ReadAllLines(SimFile)
+            Catch ex As IOException
                 Throw New FSUIPCException(FSUIPCError.FSUIPC_ERR_SENDMSG, "The link to FS9 is lost")
-            End If
+            End Try
             Dim values As New Dictionary(Of Integer, Double)
-            For Each line As String In File.ReadAllLines(SimFile)
+            For Each line As String In lines
                 Dim parts As String() = line.Split("="c)
                 If parts.Length = 2 Then values(Convert.ToInt32(parts(0).Trim(), 16)) = Double.Parse(parts(1), Globalization.CultureInfo.InvariantCulture)
             Next

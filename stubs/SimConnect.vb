@@ -105,18 +105,21 @@ Namespace Microsoft.FlightSimulator.SimConnect
         ' Hands the waiting message to the handlers, on the caller's thread.
         Public Sub ReceiveMessage()
             If frameTimer Is Nothing Then Return
-            If Not File.Exists(simFile) Then
+            Dim lines As String()
+            Try
+                lines = File.ReadAllLines(simFile)
+            Catch ex As IOException
                 Dispose()
                 RaiseEvent OnRecvQuit(Me, New SIMCONNECT_RECV)
                 Return
-            End If
+            End Try
             If Not opened Then
                 opened = True
                 RaiseEvent OnRecvOpen(Me, New SIMCONNECT_RECV_OPEN)
                 Return
             End If
             Dim values As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
-            For Each line As String In File.ReadAllLines(simFile)
+            For Each line As String In lines
                 Dim parts As String() = line.Split("="c)
                 If parts.Length = 2 Then values(parts(0).Trim()) = Double.Parse(parts(1), Globalization.CultureInfo.InvariantCulture)
             Next

@@ -70,17 +70,14 @@ void hidSetReadNotify(int handle, int value)
 int hidRead(int handle, uint8_t *data)
 {
     const char *name = clock_file();
-    uint8_t buttons = 0xFF;
-    if (handle != CLOCK || !name)
-        return 0;
-    FILE *f = fopen(name, "r");
+    FILE *f = handle == CLOCK && name ? fopen(name, "r") : NULL;
+    memset(data, 0, 8);
+    data[4] = 0xFF;
     for (int c; f && (c = fgetc(f)) != EOF;)
-        buttons &= c == 'V' ? ~1 : c == 'C' ? ~2 : c == 'S' ? ~4 : 0xFF;
+        data[4] &= c == 'V' ? ~1 : c == 'C' ? ~2 : c == 'S' ? ~4 : 0xFF;
     if (f)
         fclose(f);
-    memset(data, 0, 8);
-    data[4] = buttons;
-    return 1;
+    return f != NULL;
 }
 
 /* data[0] is the report number; data[1] starts the text, data[2] is the command. */

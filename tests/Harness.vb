@@ -31,7 +31,13 @@ Public MustInherit Class SimFiles
     ''' <summary>Sets one line NAME=value of a sim's file.</summary>
     Public Sub SetValue(ByVal name As String, ByVal line As String)
         Dim key As String = line.Split("="c)(0) & "="
-        File.WriteAllLines(FileIn(name), File.ReadAllLines(FileIn(name)).Select(Function(l) If(l.StartsWith(key), line, l)).ToArray())
+        Write(name, String.Join(vbLf, File.ReadAllLines(FileIn(name)).Select(Function(l) If(l.StartsWith(key), line, l))))
+    End Sub
+
+    ''' <summary>Replaces a file at once, so that the stand-ins never read it half written.</summary>
+    Public Sub Write(ByVal name As String, ByVal text As String)
+        File.WriteAllText(FileIn(name) & ".new", text)
+        File.Replace(FileIn(name) & ".new", FileIn(name), Nothing)
     End Sub
 
     Public Shared Sub WaitFor(ByVal condition As Func(Of Boolean), ByVal what As String, Optional ByVal seconds As Integer = 10)
@@ -160,7 +166,7 @@ Public Class Program
 
     ''' <summary>Holds the buttons named by their letters (V, C, S) and no others.</summary>
     Public Sub Hold(ByVal buttons As String, Optional ByVal milliseconds As Integer = 250)
-        File.WriteAllText(FileIn("clock.txt"), buttons)
+        Write("clock.txt", buttons)
         Thread.Sleep(milliseconds)
     End Sub
 
