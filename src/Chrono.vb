@@ -356,7 +356,7 @@ Public Class Chrono
 
         If StateCon = 1 Then
             SelFirst = 1
-            Tempowatch.Start()
+            If Not Tempowatch.IsRunning Then Tempowatch.Restart()
 
             If stateSel = 1 Then
                 samp_Sel = 1

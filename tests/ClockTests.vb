@@ -43,12 +43,17 @@ Public Class ClockTests
             program.WaitForLine("UT    12:34")
             program.Press("S")
             program.Press("S")
-            program.WaitForLine("FT    00:\d\d", program.WaitForLine("FT    00:\d\d") + 1)
+            Dim running As Integer = program.WaitForLine("FT    00:\d\d", program.WaitForLine("FT    00:\d\d") + 1)
+            For i As Integer = 1 To 15
+                program.Press("C")
+            Next
             program.SetValue("fsx.txt", "SIM ON GROUND=1")
             Thread.Sleep(1000)
             Dim paused As Integer = program.LinesSince(0).Length
             Thread.Sleep(2000)
             Assert.Empty(program.LinesSince(paused))
+            ' Short holds, over 3 s in all, reset nothing.
+            Assert.DoesNotContain("FT    00:00", program.LinesSince(running))
             program.Press("C", 3300)
             program.WaitForLine("FT    00:00", paused)
         End Using
