@@ -7,8 +7,8 @@ Imports System.IO
 Namespace FSUIPC
 
     Public Enum FSUIPCError
-        FSUIPC_ERR_NOFS = 2
-        FSUIPC_ERR_SENDMSG = 12
+        FSUIPC_ERR_NOFS
+        FSUIPC_ERR_SENDMSG
     End Enum
 
     Public Class FSUIPCException

@@ -9,15 +9,15 @@ Imports System.Runtime.InteropServices
 Namespace Microsoft.FlightSimulator.SimConnect
 
     Public Enum SIMCONNECT_DATATYPE
-        FLOAT64 = 4
+        FLOAT64
     End Enum
 
     Public Enum SIMCONNECT_PERIOD
-        SIM_FRAME = 3
+        SIM_FRAME
     End Enum
 
     Public Enum SIMCONNECT_DATA_REQUEST_FLAG
-        [DEFAULT] = 0
+        [DEFAULT]
     End Enum
 
     Public Class SIMCONNECT_RECV
@@ -52,7 +52,7 @@ Namespace Microsoft.FlightSimulator.SimConnect
         Public Event OnRecvSimobjectData As RecvSimobjectDataEventHandler
 
         ' Exception number sent when a requested variable is unknown to the sim.
-        Public Const UNRECOGNIZED_ID As UInteger = 3
+        Private Const UNKNOWN_VARIABLE As UInteger = 1
 
         Private ReadOnly simFile As String = Environment.GetEnvironmentVariable("SIMCONNECT_SIM")
         Private ReadOnly hWnd As IntPtr
@@ -129,7 +129,7 @@ Namespace Microsoft.FlightSimulator.SimConnect
                 For i As Integer = 0 To names.Count - 1
                     If Not values.ContainsKey(names(i)) Then
                         Dispose()
-                        RaiseEvent OnRecvException(Me, New SIMCONNECT_RECV_EXCEPTION With {.dwException = UNRECOGNIZED_ID})
+                        RaiseEvent OnRecvException(Me, New SIMCONNECT_RECV_EXCEPTION With {.dwException = UNKNOWN_VARIABLE})
                         Return
                     End If
                     Marshal.WriteInt64(buffer, i * 8, BitConverter.DoubleToInt64Bits(values(names(i))))

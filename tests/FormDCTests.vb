@@ -69,7 +69,7 @@ Public Class FormDCTests
             SimFiles.WaitFor(Function() link.Status("LFSStatus") = "Sim: Connected to FSX", "FSX")
             File.WriteAllText(link.FileIn("fsx.txt"), "ZULU TIME=45296")
             Assert.True(link.Closed())
-            Assert.Equal({"Exception : 3" & vbCr & "PRIVARA DC Link is about to close..."}, link.Messages.ToArray())
+            Assert.Equal({"Exception : 1" & vbCr & "PRIVARA DC Link is about to close..."}, link.Messages.ToArray())
         End Using
     End Sub
 
