@@ -10,7 +10,7 @@ Public Class FormDCTests
     <Fact>
     Public Sub Start_WithFsxRunning_ConnectsToFsx()
         Using link As New Link("fsx.txt")
-            SimFiles.WaitFor(Function() link.Status("LFSStatus") = "Sim: Connected to FSX", "FSX")
+            link.WaitForStatus("LFSStatus", "Sim: Connected to FSX")
             Assert.Equal("USB: Connected", link.Status("LUSBStatus"))
         End Using
     End Sub
@@ -18,7 +18,7 @@ Public Class FormDCTests
     <Fact>
     Public Sub Start_WithOnlyFs9Running_ConnectsToFs9()
         Using link As New Link("fs9.txt")
-            SimFiles.WaitFor(Function() link.Status("LFSStatus") = "Sim: Connected to FS9", "FS9")
+            link.WaitForStatus("LFSStatus", "Sim: Connected to FS9")
         End Using
     End Sub
 
@@ -56,7 +56,7 @@ Public Class FormDCTests
     <Fact>
     Public Sub FsxQuits_TheProgramCloses()
         Using link As New Link("fsx.txt")
-            SimFiles.WaitFor(Function() link.Status("LFSStatus") = "Sim: Connected to FSX", "FSX")
+            link.WaitForStatus("LFSStatus", "Sim: Connected to FSX")
             File.Delete(link.FileIn("fsx.txt"))
             Assert.True(link.Closed())
             Assert.Empty(link.Messages)
@@ -66,7 +66,7 @@ Public Class FormDCTests
     <Fact>
     Public Sub FsxWithoutAVariable_ShowsItsMessageThenCloses()
         Using link As New Link("fsx.txt")
-            SimFiles.WaitFor(Function() link.Status("LFSStatus") = "Sim: Connected to FSX", "FSX")
+            link.WaitForStatus("LFSStatus", "Sim: Connected to FSX")
             File.WriteAllText(link.FileIn("fsx.txt"), "ZULU TIME=45296")
             Assert.True(link.Closed())
             Assert.Equal({"Exception : 1" & vbCr & "PRIVARA DC Link is about to close..."}, link.Messages.ToArray())
@@ -76,7 +76,7 @@ Public Class FormDCTests
     <Fact>
     Public Sub Fs9ConnectionLost_ShowsItsMessageAndThePollingEnds()
         Using link As New Link("fs9.txt")
-            SimFiles.WaitFor(Function() link.Status("LFSStatus") = "Sim: Connected to FS9", "FS9")
+            link.WaitForStatus("LFSStatus", "Sim: Connected to FS9")
             File.Delete(link.FileIn("fs9.txt"))
             Assert.True(CType(SimFiles.Field(link.Form, "threadFS9"), Thread).Join(10000))
             Assert.Equal({"Connection lost with FS9"}, link.Messages.ToArray())
@@ -86,7 +86,7 @@ Public Class FormDCTests
     <Fact>
     Public Sub ClockPlugged_StartsTheChrono_AnotherDeviceIsIgnored()
         Using link As New Link("fsx.txt", "clock.txt")
-            SimFiles.WaitFor(Function() link.Status("LDCStatus") = "DC: Connected", "the clock")
+            link.WaitForStatus("LDCStatus", "DC: Connected")
             Assert.True(CType(SimFiles.Field(link.Chrono, "Chrono_Timer"), Thread).IsAlive)
         End Using
         Using link As New Link("fsx.txt")
@@ -100,7 +100,7 @@ Public Class FormDCTests
     <Fact>
     Public Sub ClockUnplugged_ShowsItsMessageThenCloses()
         Using link As New Link("fsx.txt", "clock.txt")
-            SimFiles.WaitFor(Function() link.Status("LDCStatus") = "DC: Connected", "the clock")
+            link.WaitForStatus("LDCStatus", "DC: Connected")
             File.Delete(link.FileIn("clock.txt"))
             Assert.True(link.Closed())
             Assert.Equal({"The DC has been unplugged." & vbCr & "BeldeDex is about to close"}, link.Messages.ToArray())

@@ -105,6 +105,10 @@ Public Class Link
         Return CType(Form.Controls("StatusStrip1"), StatusStrip).Items(label).Text
     End Function
 
+    Public Sub WaitForStatus(ByVal label As String, ByVal text As String)
+        WaitFor(Function() Status(label) = text, text)
+    End Sub
+
     Public ReadOnly Property Chrono() As Chrono
         Get
             Return CType(Field(Form, "myChrono"), Chrono)
