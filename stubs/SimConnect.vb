@@ -55,8 +55,9 @@ Namespace Microsoft.FlightSimulator.SimConnect
         Private Const UNKNOWN_VARIABLE As UInteger = 1
 
         Private ReadOnly simFile As String = Environment.GetEnvironmentVariable("SIMCONNECT_SIM")
-        Private ReadOnly hWnd As IntPtr
-        Private ReadOnly userMessage As Integer
+        ' Mono's internal XplatUI.PostMessage, and the window and user message to post to it.
+        Private ReadOnly postMessage As MethodInfo
+        Private ReadOnly postArguments As Object()
         Private ReadOnly definitions As New Dictionary(Of Integer, List(Of String))
         Private ReadOnly structures As New Dictionary(Of Integer, Type)
         Private requested, definition As Integer
@@ -67,8 +68,11 @@ Namespace Microsoft.FlightSimulator.SimConnect
             If String.IsNullOrEmpty(simFile) OrElse Not File.Exists(simFile) Then
                 Throw New COMException("No simulator is running", &H80004005)
             End If
-            Me.hWnd = hWnd
-            userMessage = CInt(UserEventWin32)
+            Dim forms As Assembly = GetType(Windows.Forms.Form).Assembly
+            Dim msg As Object = [Enum].ToObject(forms.GetType("System.Windows.Forms.Msg"), CInt(UserEventWin32))
+            postMessage = forms.GetType("System.Windows.Forms.XplatUI").GetMethod("PostMessage", BindingFlags.Static Or BindingFlags.NonPublic, Nothing,
+                {GetType(IntPtr), msg.GetType(), GetType(IntPtr), GetType(IntPtr)}, Nothing)
+            postArguments = {hWnd, msg, IntPtr.Zero, IntPtr.Zero}
         End Sub
 
         Public Sub AddToDataDefinition(ByVal DefineID As [Enum], ByVal DatumName As String, ByVal UnitsName As String, ByVal DatumType As SIMCONNECT_DATATYPE, ByVal fEpsilon As Single, ByVal DatumID As UInteger)
@@ -92,11 +96,7 @@ Namespace Microsoft.FlightSimulator.SimConnect
         ' Tells the window that a message is waiting, as the real client does with UserEventWin32.
         Private Sub PostFrame(ByVal state As Object)
             Try
-                Dim forms As Assembly = GetType(Windows.Forms.Form).Assembly
-                Dim xplatUI As Type = forms.GetType("System.Windows.Forms.XplatUI")
-                Dim msg As Object = [Enum].ToObject(forms.GetType("System.Windows.Forms.Msg"), userMessage)
-                xplatUI.GetMethod("PostMessage", BindingFlags.Static Or BindingFlags.NonPublic, Nothing,
-                    {GetType(IntPtr), msg.GetType(), GetType(IntPtr), GetType(IntPtr)}, Nothing).Invoke(Nothing, {hWnd, msg, IntPtr.Zero, IntPtr.Zero})
+                postMessage.Invoke(Nothing, postArguments)
             Catch ex As Exception
                 ' The window is gone: nobody is left to receive.
             End Try

@@ -40,9 +40,7 @@ Public Class ClockTests
     <Fact>
     Public Sub FlightTime_RunsInFlight_PausesOnTheGround_ControlHeldResetsIt()
         Using program As New Program(Nothing, "fsx.txt", "clock.txt")
-            program.WaitForLine("UT    12:34")
-            program.Press("S")
-            program.Press("S")
+            program.StepFromUT(2)
             Dim running As Integer = program.WaitForLine("FT    00:\d\d", program.WaitForLine("FT    00:\d\d") + 1)
             For i As Integer = 1 To 15
                 program.Press("C")
@@ -62,9 +60,7 @@ Public Class ClockTests
     <Fact>
     Public Sub FlightTimeAlarm_ForcesFtOntoTheDisplayAndFlashesUntilSelect()
         Using program As New Program("0:01:00", "fsx.txt", "clock.txt")
-            program.WaitForLine("UT    12:34")
-            program.Press("S")
-            program.Press("S")
+            program.StepFromUT(2)
             program.WaitForLine("FT    00:\d\d")
             program.Hold("C")
             program.Press("CS")
@@ -79,10 +75,7 @@ Public Class ClockTests
     <Fact>
     Public Sub ElapsedTime_ControlStartsIt_ControlAgainResetsIt()
         Using program As New Program(Nothing, "fsx.txt", "clock.txt")
-            program.WaitForLine("UT    12:34")
-            program.Press("S")
-            program.Press("S")
-            program.Press("S")
+            program.StepFromUT(3)
             Dim at As Integer = program.WaitForLine("ET    00:00")
             program.Press("C")
             at = program.WaitForLine("ET    00:02", at)
@@ -94,10 +87,7 @@ Public Class ClockTests
     <Fact>
     Public Sub ElapsedTimeCountdown_FromTheDialToZero_FlashesUntilSelect()
         Using program As New Program("0:00:03", "fsx.txt", "clock.txt")
-            program.WaitForLine("UT    12:34")
-            program.Press("S")
-            program.Press("S")
-            program.Press("S")
+            program.StepFromUT(3)
             program.WaitForLine("ET    00:00")
             program.Hold("C")
             program.Press("CS")

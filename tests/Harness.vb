@@ -174,6 +174,14 @@ Public Class Program
         Thread.Sleep(milliseconds)
     End Sub
 
+    ''' <summary>Waits for UT on the lower display, then steps it on by select presses.</summary>
+    Public Sub StepFromUT(ByVal presses As Integer)
+        WaitForLine("UT    12:34")
+        For i As Integer = 1 To presses
+            Press("S")
+        Next
+    End Sub
+
     Public Sub Press(ByVal buttons As String, Optional ByVal milliseconds As Integer = 250)
         Hold(buttons, milliseconds)
         Hold("")
