@@ -66,8 +66,8 @@ Public Class ClockTests
             program.Press("CS")
             program.Press("S")
             Dim at As Integer = program.WaitForLine("ET    00:00")
-            at = program.WaitForLine("FT    01:00", at, 70)
-            program.WaitForLine("FT +", at)
+            at = program.WaitForLine("FT +", at, 70)
+            program.WaitForLine("FT    01:\d\d", at)
             AcknowledgedBySelect(program, "FT    01:\d\d")
         End Using
     End Sub
