@@ -87,7 +87,7 @@ Public Class FormDCTests
     Public Sub ClockPlugged_StartsTheChrono_AnotherDeviceIsIgnored()
         Using link As New Link("fsx.txt", "clock.txt")
             link.WaitForStatus("LDCStatus", "DC: Connected")
-            Assert.True(CType(SimFiles.Field(link.Chrono, "Chrono_Timer"), Thread).IsAlive)
+            SimFiles.WaitFor(Function() link.Chrono IsNot Nothing AndAlso CType(SimFiles.Field(link.Chrono, "Chrono_Timer"), Thread).IsAlive, "the clock's thread")
         End Using
         Using link As New Link("fsx.txt")
             Dim plugged As Message = Message.Create(link.Form.Handle, 32968, New IntPtr(1), New IntPtr(7))
@@ -110,6 +110,7 @@ Public Class FormDCTests
     <Fact>
     Public Sub ClosingTheWindow_StopsTheClockAndFs9Threads()
         Using link As New Link("fs9.txt", "clock.txt")
+            link.WaitForStatus("LFSStatus", "Sim: Connected to FS9")
             SimFiles.WaitFor(Function() link.Chrono IsNot Nothing, "the clock")
             Dim threads As Thread() = {CType(SimFiles.Field(link.Chrono, "Chrono_Timer"), Thread), CType(SimFiles.Field(link.Form, "threadFS9"), Thread)}
             link.Form.Invoke(New MethodInvoker(AddressOf link.Form.Close))
