@@ -336,6 +336,7 @@ Public Class Chrono
                     If ETWatch.IsRunning Then
                         ETWatch.Reset()
                         ETSens = 0
+                        m_Planedata.fETAlarmFlash = 0
                         m_Planedata.set_ettime = 0
 
                     Else
@@ -373,10 +374,12 @@ Public Class Chrono
                 samp_Con = 0
                 If StateDisplay = 2 And m_Planedata.fFTAlarmFlash = 1 Then
                     TargetFT = 0
+                    m_Planedata.fFTAlarmFlash = 0
                 ElseIf StateDisplay = 3 And m_Planedata.fETAlarmFlash = 1 Then
                     If ETWatch.IsRunning Then
                         ETWatch.Reset()
                         ETSens = 0
+                        m_Planedata.fETAlarmFlash = 0
                     End If
                 ElseIf STDflag Then
                     STDflag = False

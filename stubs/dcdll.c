@@ -28,7 +28,7 @@ enum { MINUS = 36, SPACE = 39 }; /* symbols: 0-9, A-Z from 10, -, |, / and space
 #define LETTER(c) ((c) - 'A' + 10)
 
 static const char *names[] = { "UT", "LT", "FT", "ET" };
-static int shown, show_celsius, select_held, oat_held, acknowledging;
+static int shown, show_celsius, select_held, oat_held;
 
 static void two_digits(unsigned char *at, double value)
 {
@@ -74,16 +74,9 @@ void _davtronm803(tplanedata *p, tdc *dc)
     oat_held = dc->button_oat;
 
     double *alarm = alarm_of(p);
-    if (dc->button_select && !select_held) {
-        if (alarm && *alarm == 1)
-            acknowledging = 1;
-        else if (!dc->button_control)
-            shown = (shown + 1) % 4;
-    } else if (!dc->button_select && select_held && acknowledging) {
-        acknowledging = 0;
-        if (alarm)
-            *alarm = 0;
-    }
+    /* A select press on a flashing time only acknowledges the alarm, whose flag Chrono clears. */
+    if (dc->button_select && !select_held && !dc->button_control && !(alarm && *alarm == 1))
+        shown = (shown + 1) % 4;
     select_held = dc->button_select;
     if (p->fFTAlarmFlash == 1)
         shown = FT;

@@ -68,7 +68,7 @@ Public Class ClockTests
             Dim at As Integer = program.WaitForLine("ET    00:00")
             at = program.WaitForLine("FT +", at, 70)
             program.WaitForLine("FT    01:\d\d", at)
-            AcknowledgedBySelect(program, "FT    01:\d\d")
+            Acknowledged(program, "S", "FT    01:\d\d")
         End Using
     End Sub
 
@@ -85,27 +85,30 @@ Public Class ClockTests
     End Sub
 
     <Fact>
-    Public Sub ElapsedTimeCountdown_FromTheDialToZero_FlashesUntilSelect()
+    Public Sub ElapsedTimeCountdown_FromTheDialToZero_FlashesUntilControlOrSelect()
         Using program As New Program("0:00:03", "fsx.txt", "clock.txt")
-            program.StepFromUT(3)
-            program.WaitForLine("ET    00:00")
-            program.Hold("C")
-            program.Press("CS")
-            Dim at As Integer = program.WaitForLine("ET    00:03")
-            Thread.Sleep(1500)
-            Assert.Empty(program.LinesSince(at + 1))
-            program.Press("C")
-            For Each left As String In {"02", "01", "00"}
-                at = program.WaitForLine("ET    00:" & left, at)
+            For Each button As String In {"C", "S"}
+                Dim at As Integer = program.LinesSince(0).Length
+                program.StepFromUT(3)
+                program.WaitForLine("ET    00:00", at)
+                program.Hold("C")
+                program.Press("CS")
+                at = program.WaitForLine("ET    00:03", at)
+                Thread.Sleep(1500)
+                Assert.Empty(program.LinesSince(at + 1))
+                program.Press("C")
+                For Each left As String In {"02", "01", "00"}
+                    at = program.WaitForLine("ET    00:" & left, at)
+                Next
+                program.WaitForLine("ET +", at)
+                Acknowledged(program, button, "ET    00:00")
             Next
-            program.WaitForLine("ET +", at)
-            AcknowledgedBySelect(program, "ET    00:00")
         End Using
     End Sub
 
-    ''' <summary>Select stops a flashing time, which then stays lit; the next select steps on.</summary>
-    Private Shared Sub AcknowledgedBySelect(ByVal program As Program, ByVal lit As String)
-        program.Press("S")
+    ''' <summary>Select or control stops a flashing time, which then stays lit; the next select steps on.</summary>
+    Private Shared Sub Acknowledged(ByVal program As Program, ByVal button As String, ByVal lit As String)
+        program.Press(button)
         Thread.Sleep(300)
         Dim at As Integer = program.LinesSince(0).Length
         Thread.Sleep(2200)
