@@ -219,19 +219,19 @@ Public Class Chrono
         ' V1.22 - Change from BA to BS data commands at 23.03.2006
         'valeur 1 la nouvelle valeur √† afficher
         'valeur2 l'ancienne valeur 
-        Dim Δ As Integer
+        Dim changedWords As Integer
         Dim index As Byte
         Dim stuff(9) As Byte
-        Δ = 0
+        changedWords = 0
         ' New values are copied into the old line, so each change is sent only once.
         For index = 0 To 10 Step 1
             ' V1.22 - End of change
             If valeur2(index) <> valeur(index) Then
                 valeur2(index) = valeur(index)
-                Δ = Δ + 1
+                changedWords = changedWords + 1
             End If
         Next
-        If Δ <> 0 Then
+        If changedWords <> 0 Then
             ' Any change resends the whole line: words 0 to 4 in the first report, 5 to 10 in the
             ' second. Each word must fit in a Byte.
             stuff(0) = &H0 : stuff(1) = &H2 : stuff(2) = &H1 'Start transmission, start of text, BA command
