@@ -237,12 +237,12 @@ Public Class Chrono
             stuff(0) = &H0 : stuff(1) = &H2 : stuff(2) = &H1 'Start transmission, start of text, BA command
             stuff(3) = valeur(0) : stuff(4) = valeur(1) : stuff(5) = valeur(2) : stuff(6) = valeur(3) : stuff(7) = valeur(4)
             stuff(8) = &H3 'End of data
-            HIDInterface.hidWriteEx(3417, PID, stuff(0)) ' Send via Hid
+            HIDInterface.hidWriteEx(&HD59, PID, stuff(0)) ' Send via Hid
 
             stuff(0) = &H0 : stuff(1) = &H2 : stuff(2) = &H2 'Start transmission, start of text, BA command
             stuff(3) = valeur(5) : stuff(4) = valeur(6) : stuff(5) = valeur(7) : stuff(6) = valeur(8) : stuff(7) = valeur(9) : stuff(8) = valeur(10)
             stuff(9) = &H3 'End of data
-            HIDInterface.hidWriteEx(3417, PID, stuff(0)) ' Send via Hid
+            HIDInterface.hidWriteEx(&HD59, PID, stuff(0)) ' Send via Hid
         End If
     End Sub
     Private Sub Get_Buttons()
@@ -251,7 +251,7 @@ Public Class Chrono
         ' Requests a button report, whose reply reaches this class through Bufferin.
         stuff(0) = &H0 : stuff(1) = &H2 : stuff(2) = &H41
         stuff(3) = &H3 'End of data
-        HIDInterface.hidWriteEx(3417, PID, stuff(0)) ' Send via Hid
+        HIDInterface.hidWriteEx(&HD59, PID, stuff(0)) ' Send via Hid
     End Sub
 
     Private Sub bidon2lscreen()

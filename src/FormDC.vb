@@ -318,7 +318,7 @@ Public Class FormDC
     Private fsClockSec As Offset(Of Byte) = New Offset(Of Byte)(&H23A)
 
     ' On the ground
-    Private fsPlaneOnGround As Offset(Of UShort) = New Offset(Of UShort)(87 * 10)
+    Private fsPlaneOnGround As Offset(Of UShort) = New Offset(Of UShort)(&H366)
 
     '************************************************
     ' SIM Conection routine 
