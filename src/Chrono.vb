@@ -270,8 +270,7 @@ Public Class Chrono
         Next
     End Sub
     Private Function Convert_to_sec(ByVal hour As Double, ByVal minut As Double, ByVal second As Double) As Double
-        Dim result As Double = hour * 3600 + minut * 60 + second
-        Return result
+        Return hour * 3600 + minut * 60 + second
     End Function
 
     Private Sub Pop_Display(ByVal display As Byte)

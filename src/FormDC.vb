@@ -211,13 +211,12 @@ Public Class FormDC
     ' Events handler for Data from FSX
     '**********************************
     Private Sub fsx_onRecvSimObjectData(ByVal sender As SimConnect, ByVal data As SIMCONNECT_RECV_SIMOBJECT_DATA)
-        Dim buffer(7) As Byte
         Dim data_struct As Struct1
 
         ' Request1 is the only request made, in InitFsx.
         Select Case data.dwRequestID
 
-            Case CInt(DataReq.Request1)
+            Case DataReq.Request1
                 ' dwData(0) holds the structure registered with RegisterDataDefineStruct for
                 ' StrucDef.Struct1.
                 data_struct = CType(data.dwData(0), Struct1)
