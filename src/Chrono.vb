@@ -143,7 +143,7 @@ Public Class Chrono
                 If FTWatch.IsRunning Then FTWatch.Stop()
             End If
 
-            'chargement des donn√©es acquises sur le Sim dans un tableau d'attente
+            'chargement des données acquises sur le Sim dans un tableau d'attente
             If TargetFT > 0 Then
                 ' Milliseconds to seconds, for example 9900 ms gives 9.9 s, compared against
                 ' TargetFT in seconds.
@@ -197,14 +197,14 @@ Public Class Chrono
             m_dc_display.button_select = m_ButSel
 
             ' Convert data from dc_display via DC.dc_convert
-            'cette fonction met un tableau de 55 word (7 bit) h√©xad√©cimal dans le tableau bidon
+            'cette fonction met un tableau de 55 word (7 bit) héxadécimal dans le tableau bidon
             DC.dc_convert(m_dc_display, bidon)
             'transformation du tableau bidon en tableau lscreen matrice 5x11 d'entier
             bidon2lscreen()
 
-            'redirection des donn√©es de ValeurX vers le chrono 
+            'redirection des données de ValeurX vers le chrono 
             'reecriture des 5 lignes
-            'on ne trsferts que ce qui a chang√© depuis 
+            'on ne trsferts que ce qui a changé depuis 
             ' Transmit data to clock if changed since last displayed.
             Dim lineIndex As Byte
             For lineIndex = 0 To 4 Step 1
@@ -212,12 +212,12 @@ Public Class Chrono
                 okidisplay(lscreen(lineIndex), oscreen(lineIndex))
             Next
 
-            Thread.Sleep(20) 'temps d'acquisition des param√®tres il faut dormir un peu pour ne pas surcharger le µC
+            Thread.Sleep(20) 'temps d'acquisition des paramètres il faut dormir un peu pour ne pas surcharger le µC
         Loop
     End Sub
     Private Sub okidisplay(ByRef valeur() As Integer, ByRef valeur2() As Integer)
         ' V1.22 - Change from BA to BS data commands at 23.03.2006
-        'valeur 1 la nouvelle valeur √† afficher
+        'valeur 1 la nouvelle valeur à afficher
         'valeur2 l'ancienne valeur 
         Dim changedWords As Integer
         Dim index As Byte
